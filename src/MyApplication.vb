@@ -3,7 +3,15 @@ Imports modWebServices
 Namespace My
     Partial Friend Class MyApplication
 
+        ' Under Mono both the framework's handler and app_ThreadException receive a UI thread's
+        ' error; it is reported once.
+        Private ultimoError As System.Exception
+
         Private Sub ShowDebugOutput(ex As System.Exception)
+            If ex Is ultimoError Then Return
+            ultimoError = ex
+            Console.Error.WriteLine(ex.ToString())
+            PublicarErrorSlack()
         End Sub
 
         Private Sub MyApplication_Startup(sender As Object, e As Microsoft.VisualBasic.ApplicationServices.StartupEventArgs) Handles Me.Startup
