@@ -257,7 +257,12 @@ Public Class ClsBuscarNotificaciones
     End Sub
 
     Private Sub ThreadTask()
-        CrearItemsNotificaciones()
+        ' The menu belongs to the UI thread, so the rebuild runs there.
+        If tsiNotificaciones.Owner.InvokeRequired Then
+            tsiNotificaciones.Owner.Invoke(New MethodInvoker(AddressOf CrearItemsNotificaciones))
+        Else
+            CrearItemsNotificaciones()
+        End If
     End Sub
 
     Private Sub tmrNotificaciones_Tick(sender As Object, e As EventArgs) Handles tmrNotificaciones.Tick

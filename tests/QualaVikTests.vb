@@ -38,7 +38,11 @@ Public Class QualaVikTests
         ClsBuscarNotificaciones.Instancia = New ClsBuscarNotificaciones
         Dim frm As New FrmPrincipal
         frm.Show()
-        CType(GetType(ClsBuscarNotificaciones).GetField("trd", BindingFlags.NonPublic Or BindingFlags.Instance).GetValue(ClsBuscarNotificaciones.Instancia), Threading.Thread).Join()
+        ' The thread hands its rebuild to this thread, so messages are pumped until it ends.
+        Dim trd = CType(GetType(ClsBuscarNotificaciones).GetField("trd", BindingFlags.NonPublic Or BindingFlags.Instance).GetValue(ClsBuscarNotificaciones.Instancia), Threading.Thread)
+        Do While trd.IsAlive
+            Application.DoEvents()
+        Loop
         Return CType(frm.MainMenuStrip.Items("tsiNotificaciones"), ToolStripMenuItem)
     End Function
 
@@ -141,12 +145,18 @@ Public Class QualaVikTests
 
     <Fact>
     Public Sub ErrorNoManejado_PublicaEnSlackConCapturaYLaBorra()
-        Dim nombre = NuevoUsuario().usuario
         Dim recibido = IO.Path.Combine(IO.Path.GetTempPath(), Guid.NewGuid().ToString("N"))
         SlackStandIn.Iniciar(ConfigurationManager.AppSettings("SlackUrl"), recibido)
         Dim tipo = GetType(FrmLogin).Assembly.GetType("QualaVik.My.MyApplication")
-        tipo.GetMethod("ShowDebugOutput", BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(Activator.CreateInstance(tipo), {New Exception("prueba")})
+        Dim app = Activator.CreateInstance(tipo)
+        Dim showDebugOutput = tipo.GetMethod("ShowDebugOutput", BindingFlags.NonPublic Or BindingFlags.Instance)
+        ' Before login, in a new session.
+        GetType(ClsVariablesSesion).GetField("_Instancia", BindingFlags.NonPublic Or BindingFlags.Static).SetValue(Nothing, Nothing)
+        showDebugOutput.Invoke(app, {New Exception("antes del ingreso")})
+        Assert.Contains("Usuario: ,", IO.File.ReadAllText(IO.Path.Combine(recibido, "mensajes.txt")))
 
+        Dim nombre = NuevoUsuario().usuario
+        showDebugOutput.Invoke(app, {New Exception("prueba")})
         Assert.Contains("Usuario: " & nombre, IO.File.ReadAllText(IO.Path.Combine(recibido, "mensajes.txt")))
         Using captura As New Bitmap(IO.Directory.GetFiles(recibido, nombre & "*.jpg").Single())
             Assert.Equal(Screen.PrimaryScreen.Bounds.Size, captura.Size)

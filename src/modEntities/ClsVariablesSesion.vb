@@ -11,7 +11,8 @@ Namespace Global.modEntities
             End Get
         End Property
 
-        Public Property Usuario As usuario
+        ' Before login the session has a user with no name, so an error there is reported too.
+        Public Property Usuario As New usuario With {.usuario = ""}
 
         Public ReadOnly Property FechaHora() As DateTime
             Get
