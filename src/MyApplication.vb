@@ -22,7 +22,7 @@ Namespace My
         Private Sub PublicarErrorSlack() 'para que guarde las capturas de pantalla
 
             SlackApi.Slack.PostChatPostMessage()
-            Dim SpecialDirectories As String = My.Computer.FileSystem.SpecialDirectories.CurrentUserApplicationData
+            Dim carpetaCapturas As String = My.Computer.FileSystem.SpecialDirectories.CurrentUserApplicationData
             Dim MyDateString As String = Date.Now.ToString
             ' Strips the separators from the culture-dependent date text, e.g. "12/06/2015
             ' 19:13:54" becomes "12062015191354", so the file name holds no slashes or colons.
@@ -33,25 +33,25 @@ Namespace My
             ' The file name is the user name without spaces plus that stamp, so two captures in
             ' the same second overwrite each other.
             Dim fileName As String = modEntities.ClsVariablesSesion.Instancia.Usuario.usuario.Replace(" ", "") + MyDateString + ".jpg"
-            If (Not SpecialDirectories.EndsWith("\")) Then
-                SpecialDirectories = SpecialDirectories + "\"
+            If (Not carpetaCapturas.EndsWith("\")) Then
+                carpetaCapturas = carpetaCapturas + "\"
             End If
-            Dim bmps As New PictureBox
+            Dim picture As New PictureBox
 
             Dim capture = modFunciones.FuncUtiles.CaptureScreen
-            Dim filename_2 As String = SpecialDirectories + fileName
-            capture.Save(filename_2, Imaging.ImageFormat.Jpeg)
-            bmps.Image = capture
-            If bmps.Image IsNot Nothing Then
-                bmps.Image.Save(SpecialDirectories + fileName, Imaging.ImageFormat.Jpeg)
+            Dim filePath As String = carpetaCapturas + fileName
+            capture.Save(filePath, Imaging.ImageFormat.Jpeg)
+            picture.Image = capture
+            If picture.Image IsNot Nothing Then
+                picture.Image.Save(carpetaCapturas + fileName, Imaging.ImageFormat.Jpeg)
             End If
             ' The Base64 payload is BMP-encoded, not the JPEG written to disk.
             Dim Str64 = modFunciones.FuncUtiles.BitmapToBase64String(capture, Imaging.ImageFormat.Bmp)
-            SlackApi.Slack.PostFileUpload(SpecialDirectories, filename_2, Str64, bmps.Image)
+            SlackApi.Slack.PostFileUpload(carpetaCapturas, filePath, Str64, picture.Image)
 
             ' The capture is only a temporary file and is removed without going to the recycle
             ' bin.
-            My.Computer.FileSystem.DeleteFile(filename_2, FileIO.UIOption.OnlyErrorDialogs, FileIO.RecycleOption.DeletePermanently)
+            My.Computer.FileSystem.DeleteFile(filePath, FileIO.UIOption.OnlyErrorDialogs, FileIO.RecycleOption.DeletePermanently)
 
         End Sub
         Private Sub app_ThreadException(sender As System.Object, e As System.Threading.ThreadExceptionEventArgs)
