@@ -117,7 +117,6 @@ Public Class ClsBuscarNotificaciones
     Dim i As Integer
     Dim margen As Integer
     Private Sub CrearItemsNotificaciones()
-        Dim ahora As DateTime = Session.FechaHora
         ' Rebuilds only when the task set changed, or on the first build when the dropdown is
         ' still empty.
         If (HayNotificaciones()) Or (tsiNotificaciones.DropDownItems.Count = 0) Then
@@ -145,11 +144,10 @@ Public Class ClsBuscarNotificaciones
                     ' Each task needs a communication with at least one line; Last() throws on an
                     ' empty list.
                     Dim ultimaEntrada As String = tareaActual.Comunicacion_linea.Comunicacion.lst_ComunicacionLinea.Last().observaciones
-                    Dim str As String = "Ult. entrada: " + ultimaEntrada
                     ' Text falls back from the last entry's observations to the task's
                     ' observations, then to its description.
                     If ultimaEntrada <> "" Then
-                        itemTarea.Text = str
+                        itemTarea.Text = "Ult. entrada: " + ultimaEntrada
 
                     Else
                         If tareaActual.observaciones <> "" Then
@@ -192,9 +190,7 @@ Public Class ClsBuscarNotificaciones
         End If
     End Sub
     Private Sub itemTarea_Click(sender As Object, e As EventArgs)
-        Dim tareaNotif As New tarea
-        tareaNotif = sender.tag
-        ' ACA HAY QUE ABRIR EL FORMULARIO DE ADM TAREAS
+        Dim tareaNotif As tarea = sender.tag
         Dim frm As New FrmAdmTareas(tareaNotif)
         ClsPermisos.loadForm(frm, False).Show()
     End Sub
@@ -202,7 +198,6 @@ Public Class ClsBuscarNotificaciones
     Private Sub verMas_Click(sender As Object, e As EventArgs)
 
         If ClsTareas.lst_TareaUsuario.Count > 0 Then margen += 1
-        Dim prueba As Integer = ClsTareas.lst_TareaUsuario.Count
         '' si tiene permisos
         ClsPermisos.loadForm(New FrmAdmTareas(ClsTareas.lst_TareaUsuario), False).Show()
 
